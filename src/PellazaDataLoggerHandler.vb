@@ -149,7 +149,7 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
 
     Public Overrides Function Open(ByVal filename As String, ByRef Efd As EarthSoft.EDP.EddFormatDefinition, Optional ByVal ActiveTable As String = "") As Boolean
         Dim retVal As Boolean = False
-        Select Case IO.Path.GetExtension(filename).ToLower
+        Select Case System.IO.Path.GetExtension(filename).ToLower
             Case ".xls" : retVal = IO.ExcelFile.LoadWorkbook(filename, Efd)
             Case ".xml" : retVal = IO.XmlFile.LoadFile(filename, Efd)
             ' CSV files are split on commas with double-quote qualifiers; other unmatched

@@ -105,6 +105,29 @@ Partial Public Class PellazaHandler
     End Function
 
     ''' <summary>
+    ''' The columns that identify a dt_test row, as GetTestId builds them from an EDD row.
+    ''' </summary>
+    Private Structure TestAlternateKey
+        Dim sample_id As Integer
+        Dim analytic_method As String
+        Dim analysis_date As Date
+        Dim fraction As String
+        Dim test_type As String
+    End Structure
+
+    ''' <summary>
+    ''' The sample_id of the dt_sample row, in the DataSet of targetRow, whose sys_sample_code is the
+    ''' EDD row's; -1 when none matches.
+    ''' </summary>
+    Public Function GetSampleId(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
+        Dim rows() As DataRow = targetRow.Table.DataSet.Tables("dt_sample").Select(String.Format("sys_sample_code = '{0}'", eddRow("sys_sample_code").ToString.Replace("'", "''")))
+        If rows.Length > 0 Then
+            Return CInt(rows(0).Item("sample_id"))
+        End If
+        Return -1
+    End Function
+
+    ''' <summary>
     ''' A field sample is only created when both chain_of_custody and sampler are present.
     ''' </summary>
     Public Function NeedFieldSample(ByVal eddRow As DataRow) As Boolean

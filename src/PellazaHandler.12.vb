@@ -75,8 +75,8 @@ Partial Public Class PellazaHandler
     ''' <param name="eddRow">The row of data returned from an EDD query</param>
     ''' <returns>Returns the small version of the datetime field</returns>
     Private Function GetSmallDateTime(ByVal eddRow As DataRow, ByVal columnName As String) As Object
-        ' A null column gives DBNull.Value, not a date, so the caller's column stays null.
-        If eddRow.IsNull(columnName) Then Return DBNull.Value
+        ' A null column gives Date.MinValue, which the callers' Date results take for no date.
+        If eddRow.IsNull(columnName) Then Return Date.MinValue
         ' CDate throws if the column holds a value that cannot be read as a date.
         Dim dt As DateTime = CDate(eddRow(columnName))
         ' Seconds and milliseconds are dropped, not rounded, so 14:37:52.900 becomes 14:37:00. The
