@@ -1,5 +1,6 @@
 -- Stand-in for the host program's database, written from what src/ calls: the tables and columns
--- that the handlers' SQL names and that they read from the package. No rows.
+-- that the handlers' SQL names and that they read from the package, and the target tables that the
+-- mapping functions write. No rows.
 -- Make one with: sqlite3 my.db < stubs/database.sql
 CREATE TABLE dt_facility (facility_id INTEGER PRIMARY KEY, facility_code TEXT, prp_agency TEXT, data_provider TEXT,
   facility_type TEXT, program_code TEXT, facility_name TEXT, address_1 TEXT, address_2 TEXT, city TEXT, county TEXT,
@@ -25,3 +26,6 @@ CREATE TABLE dt_lithology (sys_loc_code TEXT, start_depth REAL, end_depth REAL);
 CREATE TABLE dt_sample (sample_id INTEGER PRIMARY KEY, facility_id INTEGER, sys_sample_code TEXT);
 CREATE TABLE dt_test (test_id INTEGER PRIMARY KEY, sample_id INTEGER, analytic_method TEXT, analysis_date DATETIME,
   fraction TEXT, test_type TEXT);
+CREATE TABLE dt_result (result_text TEXT, result_numeric REAL);
+CREATE TABLE dt_equipment (EQUIP_SIZE TEXT, remark TEXT);
+CREATE TABLE dt_atterberg (sample_id INTEGER, liquid_limit TEXT);
