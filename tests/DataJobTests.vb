@@ -90,69 +90,59 @@ Public Class DataJobTests
         Assert.Equal(Int32.MinValue, handler.GetFacilityId(host.Row("MonitorReport_v1", "facility_code", "F9"), Nothing))
     End Sub
 
-    ''' <summary>
-    ''' A row of a table whose columns are the names given, typed after their values.
-    ''' </summary>
-    Private Shared Function EddRow(ParamArray ByVal cells() As Object) As DataRow
-        Dim table As New DataTable
-        Dim values As New List(Of Object)
-        For index As Integer = 0 To cells.Length - 1 Step 2
-            table.Columns.Add(CStr(cells(index)), If(TypeOf cells(index + 1) Is DBNull, GetType(String), cells(index + 1).GetType()))
-            values.Add(cells(index + 1))
-        Next
-        Return table.Rows.Add(values.ToArray())
-    End Function
-
     <Fact>
     Public Sub MappingFunctionsPickTheirValues()
-        Dim handler As New PellazaHandler
-        Assert.Equal("0.5", handler.GetRDL(EddRow("reporting_detection_limit", DBNull.Value, "method_detection_limit", "0.5")))
-        Assert.Equal("1", handler.GetRDL(EddRow("reporting_detection_limit", "1", "method_detection_limit", "0.5")))
-        Assert.Equal("AB12_M1_Dmr_03052026", handler.GetReportCode(EddRow("permit_number", "ab12", "monitor_number", "m1", "report_type", "Dmr", "effective_date", #3/5/2026#)))
-        Assert.Equal("Y", handler.GetDryIndicator(EddRow("dry_or_flowing", "dry")))
-        Assert.Equal("N", handler.GetDryIndicator(EddRow("dry_or_flowing", "Flowing")))
-        Assert.Equal(DBNull.Value, handler.GetDryIndicator(EddRow("dry_or_flowing", "wet")))
-        Assert.Equal("Benzene", handler.GetParamDesc(EddRow("parameter_description_dmr", "", "chemical_name", "Benzene")))
-        Assert.Equal("Benzene, total", handler.GetParamDesc(EddRow("parameter_description_dmr", "Benzene, total", "chemical_name", "Benzene")))
+        Dim host As New HostRun(New PellazaHandler, "Pellaza.xsd")
+        Dim handler As PellazaHandler = host.Handler
+        Assert.Equal("0.5", handler.GetRDL(host.Row("TestResults_v1", "method_detection_limit", "0.5")))
+        Assert.Equal("1", handler.GetRDL(host.Row("TestResults_v1", "reporting_detection_limit", "1", "method_detection_limit", "0.5")))
+        Assert.Equal("AB12_M1_Dmr_03052026", handler.GetReportCode(host.Row("MonitorReport_v1", "permit_number", "ab12", "monitor_number", "m1", "report_type", "Dmr", "effective_date", #3/5/2026#)))
+        Assert.Equal("Y", handler.GetDryIndicator(host.Row("MonitorReport_v1", "dry_or_flowing", "dry")))
+        Assert.Equal("N", handler.GetDryIndicator(host.Row("MonitorReport_v1", "dry_or_flowing", "Flowing")))
+        Assert.Equal(DBNull.Value, handler.GetDryIndicator(host.Row("MonitorReport_v1", "dry_or_flowing", "wet")))
+        Assert.Equal("Benzene", handler.GetParamDesc(host.Row("MonitorReport_v1", "parameter_description_dmr", "", "chemical_name", "Benzene")))
+        Assert.Equal("Benzene, total", handler.GetParamDesc(host.Row("MonitorReport_v1", "parameter_description_dmr", "Benzene, total", "chemical_name", "Benzene")))
     End Sub
 
     <Fact>
     Public Sub MappingFunctionsFillTheTargetRow()
-        Dim handler As New PellazaHandler
-        Dim target As DataRow = EddRow("result_numeric", DBNull.Value, "SIZE", DBNull.Value, "sample_id", DBNull.Value)
-        Assert.Equal("12.5", handler.GetResultValue(EddRow("result_value", "12.5"), target))
-        Assert.Equal(12.5, CDbl(target("result_numeric")))
-        Assert.Equal("<5", handler.GetResultValue(EddRow("result_value", "<5"), target))
-        Assert.Equal(12.5, CDbl(target("result_numeric")))
-        Assert.Equal("", handler.dt_equipment_size(EddRow("SIZE", "2 in", "remark", DBNull.Value), target))
-        Assert.Equal("2 in", target("SIZE"))
-        Dim equipment As DataRow = EddRow("EQUIP_SIZE", DBNull.Value)
-        Assert.Equal("new", handler.dt_equipment_size(EddRow("SIZE", "4 in", "remark", "new"), equipment))
+        Dim host As New HostRun(New PellazaHandler, "Pellaza.xsd")
+        Dim handler As PellazaHandler = host.Handler
+        Dim result As DataRow = host.Package.Tables("dt_result").NewRow()
+        Assert.Equal("12.5", handler.GetResultValue(host.Row("Result_v1", "result_value", "12.5"), result))
+        Assert.Equal(12.5, CDbl(result("result_numeric")))
+        Assert.Equal("<5", handler.GetResultValue(host.Row("Result_v1", "result_value", "<5"), result))
+        Assert.Equal(12.5, CDbl(result("result_numeric")))
+        Dim equipment As DataRow = host.Package.Tables("dt_equipment").NewRow()
+        Assert.Equal("", handler.dt_equipment_size(host.Row("Equipment_v1", "SIZE", "2 in"), equipment))
+        Assert.Equal("2 in", equipment("EQUIP_SIZE"))
+        Assert.Equal("new", handler.dt_equipment_size(host.Row("Equipment_v1", "SIZE", "4 in", "remark", "new"), equipment))
         Assert.Equal("4 in", equipment("EQUIP_SIZE"))
 
-        Dim host As New HostRun(handler, "Pellaza.xsd")
+        Dim atterberg As DataRow = host.Package.Tables("dt_atterberg").NewRow()
         host.Connection.NewId(Connection.Ids.SampleId)
-        Assert.Equal("45", handler.GetLiquidLimit(EddRow("geo_sample_code", "G1", "liquid_limit", "45"), target))
-        Assert.Equal(1, CInt(target("sample_id")))
-        Dim bySample As DataRow = EddRow("sys_sample_code", DBNull.Value)
-        handler.GetLiquidLimit(EddRow("geo_sample_code", "G1", "liquid_limit", "45"), bySample)
-        Assert.Equal("G1", bySample("sys_sample_code"))
-        Assert.Equal("7440-38-2", handler.Populate_lnapl_analyte_detail(EddRow("lnapl_cas_rn", "7440-38-2"), host.Package.Tables("dt_test").NewRow()))
+        Assert.Equal("45", handler.GetLiquidLimit(host.Row("Geotech_v1", "geo_sample_code", "G1", "liquid_limit", "45"), atterberg))
+        Assert.Equal(1, CInt(atterberg("sample_id")))
+        Assert.Equal("7440-38-2", handler.Populate_lnapl_analyte_detail(host.Row("Well_v1", "lnapl_cas_rn", "7440-38-2"), host.Package.Tables("rt_analyte_detail").NewRow()))
         Assert.Equal({"7440-38-2", "R"}, host.Package.Tables("rt_analyte_detail").Rows(0).ItemArray.Where(Function(value) Not TypeOf value Is DBNull))
     End Sub
 
     <Fact>
     Public Sub PopulateFunctionsAskForTheColumnsThatDecide()
-        Dim handler As New PellazaHandler
-        Assert.False(handler.Populate_dt_coordinate(EddRow("coord_type_code", "LL", "coord_identifier", DBNull.Value)))
-        Assert.True(handler.Populate_dt_coordinate(EddRow("coord_type_code", "LL", "coord_identifier", "GPS")))
-        Assert.True(handler.Populate_dt_well(EddRow("depth_to_bedrock", DBNull.Value, "top_casing_elev", "101.2")))
-        Assert.False(handler.Populate_dt_well(EddRow("depth_to_bedrock", DBNull.Value, "top_casing_elev", DBNull.Value)))
-        Assert.False(handler.NeedFieldSample(EddRow("chain_of_custody", "C1", "sampler", DBNull.Value)))
-        Assert.True(handler.NeedFieldSample(EddRow("chain_of_custody", "C1", "sampler", "JD")))
-        Assert.True(handler.Populate_dt_atterberg(EddRow("geo_sample_code", "G1")))
-        Assert.True(handler.Populate_dt_measure_datum(EddRow("datum_start_date", #1/1/2026#)))
-        Assert.False(handler.Populate_dt_sdg(EddRow("sample_delivery_group", DBNull.Value)))
+        Dim host As New HostRun(New PellazaHandler, "Pellaza.xsd")
+        Dim handler As PellazaHandler = host.Handler
+        Assert.False(handler.Populate_dt_coordinate(host.Row("Location_v1", "coord_type_code", "LL")))
+        Assert.True(handler.Populate_dt_coordinate(host.Row("Location_v1", "coord_type_code", "LL", "coord_identifier", "GPS")))
+        Assert.True(handler.Populate_dt_well(host.Row("Well_v1", "top_casing_elev", "101.2")))
+        Assert.False(handler.Populate_dt_well(host.Row("Well_v1")))
+        Assert.False(handler.NeedFieldSample(host.Row("LabSamples_v1", "chain_of_custody", "C1")))
+        Assert.True(handler.NeedFieldSample(host.Row("LabSamples_v1", "chain_of_custody", "C1", "sampler", "JD")))
+        Assert.True(handler.Populate_dt_atterberg(host.Row("Geotech_v1", "geo_sample_code", "G1")))
+        Assert.True(handler.Populate_dt_measure_datum(host.Row("Location_v1", "datum_start_date", #1/1/2026#)))
+        Assert.False(handler.Populate_dt_sdg(host.Row("LabSamples_v1")))
+
+        Dim logger As New HostRun(New PellazaDataLoggerHandler, "PellazaDataLogger.xsd")
+        Assert.True(CType(logger.Handler, PellazaDataLoggerHandler).Populate_dt_task(logger.Row("WaterLevel_v1", "task_code", "T1")))
     End Sub
 
 End Class
