@@ -230,10 +230,10 @@ Partial Public Class PellazaHandler
 
     End Function
 
-    Public Function GetLiquidLimit(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As String
+    Public Function GetLiquidLimit(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Object
         ' Side effect: this links the target row to its sample, by the connection's current sample
         ' id or by sys_sample_code, whichever column the target has. The returned value is the
-        ' liquid limit itself.
+        ' liquid limit itself, DBNull when the row has none.
         If targetRow.Table.Columns.Contains("sample_id") Then
             targetRow.Item("sample_id") = Connection.CurrentId(Connection.Ids.SampleId)
         ElseIf targetRow.Table.Columns.Contains("sys_sample_code") Then

@@ -123,6 +123,7 @@ Public Class DataJobTests
         host.Connection.NewId(Connection.Ids.SampleId)
         Assert.Equal("45", handler.GetLiquidLimit(host.Row("Geotech_v1", "geo_sample_code", "G1", "liquid_limit", "45"), atterberg))
         Assert.Equal(1, CInt(atterberg("sample_id")))
+        Assert.Equal(Of Object)(DBNull.Value, handler.GetLiquidLimit(host.Row("Geotech_v1", "geo_sample_code", "G2"), atterberg))
         Assert.Equal("7440-38-2", handler.Populate_lnapl_analyte_detail(host.Row("Well_v1", "lnapl_cas_rn", "7440-38-2"), host.Package.Tables("rt_analyte_detail").NewRow()))
         Assert.Equal({"7440-38-2", "R"}, host.Package.Tables("rt_analyte_detail").Rows(0).ItemArray.Where(Function(value) Not TypeOf value Is DBNull))
     End Sub
