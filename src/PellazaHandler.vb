@@ -481,16 +481,22 @@ Partial Public Class PellazaHandler
     Private Sub CheckTestBatch_v1(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs)
         ' Each {n} picks the TestBatch_v1 column at ordinal n from ItemArray, so the column order
         ' must match TEST_CRITERIA. Columns 0 and 5 are not used. A row with fewer than seven
-        ' values makes Format throw.
-        Dim criteria As String = [String].Format(TEST_CRITERIA, e.Row.ItemArray)
+        ' values makes Format throw. Apostrophes in the values are doubled so that they stay inside
+        ' their quotes.
+        Dim values As Object() = e.Row.ItemArray
+        For index As Integer = 0 To values.Length - 1
+            values(index) = values(index).ToString.Replace("'", "''")
+        Next
+        Dim criteria As String = [String].Format(TEST_CRITERIA, values)
         ' If any value in the criteria holds a '#', the check stops here and the row's ERR65 state
         ' stays as it was.
         If criteria.IndexOf("#") >= 0 Then
             Return
         End If
         ' ERR65 is cleared if at least one row in either TestResults_v1 or TestResultsQC_v1
-        ' matches the batch. Otherwise it is set.
-        If TestResults_v1.Select(criteria).Length > 0 OrElse TestResultsQC_v1.Select(criteria).Length > 0 Then
+        ' matches the batch. Otherwise it is set, as it is when the batch has no analysis_date,
+        ' since like an empty text value that matches no row.
+        If Not e.Row.IsNull("analysis_date") AndAlso (TestResults_v1.Select(criteria).Length > 0 OrElse TestResultsQC_v1.Select(criteria).Length > 0) Then
             RemoveError(e.Row, EddErrors.ERR65)
         Else
             AddError(e.Row, EddErrors.ERR65)

@@ -164,6 +164,9 @@ Public Class CheckTests
         Assert.Equal("", batches.Rows.Add("F1", "S1", "SW8260", #3/2/2026 9:30:00 AM#, "T", "B1", "INITIAL").RowError)
         Dim unmatched As DataRow = batches.Rows.Add("F1", "S1", "SW8260", #3/2/2026 9:30:00 AM#, "D", "B1", "INITIAL")
         Assert.Equal(host.Handler.ErrorMessage(EddErrors.ERR65), unmatched.RowError)
+        host.Row("TestResults_v1", "sys_sample_code", "O'Neil", "lab_anl_method_name", "SW8260", "analysis_date", #3/2/2026 9:30:00 AM#, "total_or_dissolved", "T", "test_type", "INITIAL")
+        Assert.Equal("", batches.Rows.Add("F1", "O'Neil", "SW8260", #3/2/2026 9:30:00 AM#, "T", "B1", "INITIAL").RowError)
+        Assert.Equal(host.Handler.ErrorMessage(EddErrors.ERR65), batches.Rows.Add("F1", "O'Neil", "SW8260", DBNull.Value, "T", "B1", "INITIAL").RowError)
     End Sub
 
     <Fact>
