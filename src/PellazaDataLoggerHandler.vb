@@ -162,7 +162,9 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
                 ' Contains is case-sensitive and tests the whole path. A name that only differs in
                 ' case falls through to the plain text loader.
                 If filename.Contains(".pdl.txt") Then 'necessary here to open three EDDs from one file
-                    retVal = Me.OpenLogger(filename, New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read), Efd)
+                    Using stream As New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                        retVal = Me.OpenLogger(filename, stream, Efd)
+                    End Using
                 Else
                     retVal = IO.TextFile.LoadFile(filename, Efd.GetTable(ActiveTable))
                 End If

@@ -19,6 +19,7 @@ Public Class LoggerTests
             String.Join(vbTab, "F1", "MW-1", "2026-03-01", "13:45", "60", "12.3", "ft", "", "11.2", "deg C"),
             String.Join(vbTab, "F1", "MW-1", "2026-03-02", "08:00", "61", "", "", "4.5", "10.9", "deg C"))
         Assert.True(Host.Handler.Open(fileName, Host.Efd))
+        File.Open(fileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
         Assert.Equal(2, Host.Efd.Tables("Template_v1").Rows.Count)
         Assert.Equal("12.3", Host.Efd.Tables("Template_v1").Rows(0)("groundwater_dtw_(bgs)"))
 
