@@ -149,11 +149,11 @@ Partial Public Class PellazaHandler
     End Sub
 
     Private Sub ERR02(ByVal e As System.Data.DataColumnChangeEventArgs)
-        ' When lab_qualifiers is one of E, G, P or R, the reportable_result field should not be 'Yes'.
+        ' When lab_qualifiers holds E, G, P or R, the reportable_result field should not be 'Yes'.
         Dim currentRow As DataRow = e.Row
 
         ' A null lab_qualifiers or reportable_result never raises the error.
-        If currentRow.Item("lab_qualifiers") IsNot DBNull.Value AndAlso "EGPR".IndexOf(currentRow.Item("lab_qualifiers").ToUpper) >= 0 AndAlso Not currentRow.Item("reportable_result") Is DBNull.Value AndAlso currentRow.Item("reportable_result").ToUpper = "YES" Then
+        If currentRow.Item("lab_qualifiers") IsNot DBNull.Value AndAlso currentRow.Item("lab_qualifiers").ToUpper.IndexOfAny("EGPR".ToCharArray) >= 0 AndAlso Not currentRow.Item("reportable_result") Is DBNull.Value AndAlso currentRow.Item("reportable_result").ToUpper = "YES" Then
             AddError(e.Row, e.Row.Table.Columns("reportable_result"), EddErrors.ERR02)
         Else
             RemoveError(e.Row, e.Row.Table.Columns("reportable_result"), EddErrors.ERR02)
