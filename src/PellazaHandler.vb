@@ -494,8 +494,8 @@ Partial Public Class PellazaHandler
             Return
         End If
         ' ERR65 is cleared if at least one row in either TestResults_v1 or TestResultsQC_v1
-        ' matches the batch. Otherwise it is set, as it is when the batch has no analysis_date,
-        ' since like an empty text value that matches no row.
+        ' matches the batch. Otherwise it is set. A batch with no analysis_date matches no row, as
+        ' an empty text value doesn't either.
         If Not e.Row.IsNull("analysis_date") AndAlso (TestResults_v1.Select(criteria).Length > 0 OrElse TestResultsQC_v1.Select(criteria).Length > 0) Then
             RemoveError(e.Row, EddErrors.ERR65)
         Else
