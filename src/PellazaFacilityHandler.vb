@@ -32,7 +32,7 @@ Public Class PellazaFacilityHandler
             Dim facilityCode As String = eddrow("facility_code").ToString
             ' The in-memory package is searched first, so facilities added earlier in this
             ' submission resolve without a database query.
-            Dim dt As DataTable = CType(Efd.package, DataSet).Tables("dt_facility")
+            Dim dt As DataTable = Efd.package.Tables("dt_facility")
             ' Apostrophes are doubled so codes that contain them still match inside the quoted
             ' filter value.
             Dim foundRows As DataRow() = dt.Select(String.Format("facility_code = '{0}'", facilityCode.Replace("'", "''")))

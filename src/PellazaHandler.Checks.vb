@@ -109,7 +109,7 @@ Partial Public Class PellazaHandler
         currentRow = e.Row
         If PerformLookup Then
             If Not currentRow.IsNull("cas_rn") Then
-                rt_analytes = CType(Efd.Package, DataSet).Tables("rt_analyte")
+                rt_analytes = Efd.Package.Tables("rt_analyte")
                 ' A single quote in the value is doubled because it would otherwise end the string
                 ' literal in the Select filter expression.
                 results = rt_analytes.Select(String.Format("cas_rn='{0}'", currentRow("cas_rn").ToString.Replace("'", "''")))
@@ -135,7 +135,7 @@ Partial Public Class PellazaHandler
         currentRow = e.Row
         If PerformLookup Then
             If Not currentRow.IsNull("chemical_name") Then
-                rt_analytes = CType(Efd.Package, DataSet).Tables("rt_analyte")
+                rt_analytes = Efd.Package.Tables("rt_analyte")
                 results = rt_analytes.Select(String.Format("chemical_name='{0}'", currentRow("chemical_name").ToString.Replace("'", "''")))
                 If results.Length > 0 Then
                     ' Turned off for the write, for the same reason as in PopulateChemicalName.
@@ -338,7 +338,7 @@ Partial Public Class PellazaHandler
 
         currentRow = e.Row
         If Not currentRow.Item("sample_type_code") Is DBNull.Value AndAlso currentRow.Item("parent_sample_code") Is DBNull.Value Then
-            rt_sample_types = CType(Efd.Package, DataSet).Tables("rt_sample_type")
+            rt_sample_types = Efd.Package.Tables("rt_sample_type")
             ' The sample type is quoted the same way as in the analyte lookups. Only the first
             ' matching rt_sample_type row is used.
             parentRows = rt_sample_types.Select(String.Format("sample_type_code = '{0}'", e.Row("sample_type_code").ToString.Replace("'", "''")))

@@ -15,7 +15,7 @@ Partial Public Class PellazaHandler
                 ' With no ALLOWED_FRACTIONS group in the package, the fraction cannot be checked,
                 ' so ERR17 is set instead of ERR16. Every branch sets at most one of the two and
                 ' clears the other.
-                Dim numGroups As Integer = CType(Efd.Package, DataSet).Tables("rt_mth_anl_group").Select("method_analyte_group_code = 'ALLOWED_FRACTIONS'").Length
+                Dim numGroups As Integer = Efd.Package.Tables("rt_mth_anl_group").Select("method_analyte_group_code = 'ALLOWED_FRACTIONS'").Length
                 If numGroups = 0 Then
                     '## Add ERR17
                     AddError(e.Row, e.Row.Table.Columns(fractionColumn), EarthSoft.EDP.EddErrors.ERR17)

@@ -87,7 +87,7 @@ Public Class SignSubmit
             Select Case type
                 Case SignSubmitType.Submit
                     Me.statusText.Text = "Packaging EDD ..."
-                    Dim submitUrl As String = Me.txtSubmitUrl.Text.Trim(CChar(" "))
+                    Dim submitUrl As String = Me.txtSubmitUrl.Text.Trim(" "c)
                     ' The FTP address is remembered on every submit, even when the save checkbox
                     ' is cleared.
                     user.SetValue(producer + "_SignedEDDUrl", submitUrl)
