@@ -36,15 +36,13 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
     End Function
 
     Private Sub CheckWaterLevel_v1(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim name As String = e.Column.ColumnName.ToLower
-        Select Case name
+        Select Case e.Column.ColumnName.ToLower
             Case Else
         End Select
     End Sub
 
     Private Sub CheckDataLogger_v1(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Dim name As String = e.Column.ColumnName.ToLower
-        Select Case name
+        Select Case e.Column.ColumnName.ToLower
             Case Else
         End Select
     End Sub
@@ -126,8 +124,7 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
         Dim inDate As Date = eddRow("measurement_date")
         ' Seconds and smaller parts are dropped, and the result's Kind is Unspecified. For
         ' example, 10:15:42.5 becomes 10:15:00.
-        Dim outDate As Date = New Date(inDate.Year, inDate.Month, inDate.Day, inDate.Hour, inDate.Minute, 0)
-        Return outDate
+        Return New Date(inDate.Year, inDate.Month, inDate.Day, inDate.Hour, inDate.Minute, 0)
     End Function
 
     Public Function GetSmallResultDate(ByVal eddRow As DataRow) As Date
@@ -137,8 +134,7 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
         Dim inDate As Date = eddRow("result_date")
         ' Same minute truncation as GetSmallMeasurementDate. For example, 08:59:59 becomes
         ' 08:59:00.
-        Dim outDate As Date = New Date(inDate.Year, inDate.Month, inDate.Day, inDate.Hour, inDate.Minute, 0)
-        Return outDate
+        Return New Date(inDate.Year, inDate.Month, inDate.Day, inDate.Hour, inDate.Minute, 0)
     End Function
     Public Overrides Sub SetupOpenFileDialog(ByVal dialog As Object, ByVal FormatName As String)
         dialog.Title = String.Format("Select {0} Data File", FormatName)

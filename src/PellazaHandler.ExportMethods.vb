@@ -81,8 +81,7 @@ Partial Public Class PellazaHandler
         Dim dt As DateTime = CDate(eddRow(columnName))
         ' Seconds and milliseconds are dropped, not rounded, so 14:37:52.900 becomes 14:37:00. The
         ' new value has Kind Unspecified whatever the source Kind was.
-        Dim smDT As DateTime = New DateTime(dt.Year, dt.Month, dt.Day, dt.Hour, dt.Minute, 0)
-        Return smDT
+        Return New DateTime(dt.Year, dt.Month, dt.Day, dt.Hour, dt.Minute, 0)
     End Function
 
 
@@ -109,15 +108,13 @@ Partial Public Class PellazaHandler
     ''' <param name="eddRow">a voa eddrow</param>
     ''' <returns>a custom report code</returns>
     Public Function GetReportCode(ByVal eddRow As DataRow) As String
-        Dim retval As String
         ' Permit and monitor numbers are upper-cased but report_type keeps its case. The date part
         ' is always eight digits, month and day zero-padded and a four-digit year, with no
         ' separators.
-        retval = String.Format("{0}_{1}_{2}_{3}", eddRow("permit_number").ToString.ToUpper, _
+        Return String.Format("{0}_{1}_{2}_{3}", eddRow("permit_number").ToString.ToUpper, _
                                                   eddRow("monitor_number").ToString.ToUpper, _
                                                   eddRow("report_type").ToString, _
                      CDate(eddRow("effective_date").ToString).ToString("MMddyyyy"))
-        Return retval.ToString
     End Function
 
 #End Region 'Export Methods
