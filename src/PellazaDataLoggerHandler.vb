@@ -392,12 +392,12 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
         Return count > 0
     End Function
 
-    Private Function AddBasicInfo(ByVal table As DataTable, ByVal v() As Object, ByVal type As String) As DataRow
+    Private Function AddBasicInfo(ByVal table As DataTable, ByVal dataRow() As Object, ByVal type As String) As DataRow
         Dim result As DataRow = Nothing
         result = table.NewRow
-        result.Item("facility_code") = v(0)
-        result.Item("sys_loc_code") = v(1)
-        result.Item("julian_date") = v(4)
+        result.Item("facility_code") = dataRow(0)
+        result.Item("sys_loc_code") = dataRow(1)
+        result.Item("julian_date") = dataRow(4)
         ' Table names are matched case-sensitively; any other table gets only the facility,
         ' location and julian date.
         Select Case table.TableName
@@ -405,9 +405,9 @@ Public Class PellazaDataLoggerHandler : Inherits EddCustomHandler
                 ' The day part of the date field and the time text are joined by a space and
                 ' parsed again, both in the current culture. The time field must therefore be
                 ' parseable text such as "13:45".
-                result.Item("measurement_date") = Date.Parse(String.Format("{0:yyyy-MM-dd} {1}", CType(v(2), Date), v(3)))
+                result.Item("measurement_date") = Date.Parse(String.Format("{0:yyyy-MM-dd} {1}", CType(dataRow(2), Date), dataRow(3)))
             Case "LoggerResults_v1"
-                result.Item("result_date") = Date.Parse(String.Format("{0:yyyy-MM-dd} {1}", CType(v(2), Date), v(3)))
+                result.Item("result_date") = Date.Parse(String.Format("{0:yyyy-MM-dd} {1}", CType(dataRow(2), Date), dataRow(3)))
                 ' The result date is formatted by the default Date to string conversion, so the
                 ' sample code depends on the current culture.
                 result.Item("sys_sample_code") = String.Format("{0}_{1}", result.Item("sys_loc_code"), result.Item("result_date"))

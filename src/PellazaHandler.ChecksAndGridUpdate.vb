@@ -23,10 +23,10 @@ Partial Public Class PellazaHandler
                 Else
                     ' Quotes are doubled for the Select filter syntax, so a cas_rn with an
                     ' apostrophe still matches as a literal.
-                    Dim analyeRows() As DataRow = dt_ERR41.Select(String.Format("method_analyte_group_code = 'ALLOWED_FRACTIONS' and cas_rn = '{0}'", .Item("cas_rn").ToString.Replace("'", "''")))
-                    If analyeRows.Length > 0 Then
+                    Dim analyteRows() As DataRow = dt_ERR41.Select(String.Format("method_analyte_group_code = 'ALLOWED_FRACTIONS' and cas_rn = '{0}'", .Item("cas_rn").ToString.Replace("'", "''")))
+                    If analyteRows.Length > 0 Then
                         Dim fractionMatchFound As Boolean = False
-                        For Each row As DataRow In analyeRows
+                        For Each row As DataRow In analyteRows
                             ' A reference row with no total_or_dissolved accepts any fraction
                             ' except N. Otherwise the fraction must equal the listed one, ignoring
                             ' case.
@@ -291,7 +291,7 @@ Partial Public Class PellazaHandler
             ElseIf tblName = "TestResults_v1" Then
                 TestResults_Refresh(sender, e, edp)
             ElseIf tblName = "TestResultsQC_v1" Then
-                TestResultQC_Refresh(sender, e, edp)
+                TestResultsQC_Refresh(sender, e, edp)
             ElseIf tblName = "Well_v1" Then
                 Well_Refresh(sender, e, edp)
             End If

@@ -17,7 +17,7 @@ Partial Public Class PellazaHandler
     ''' listed here refresh nothing. sender, e and edp are typed Object, so their members are
     ''' resolved at run time.
     ''' </summary>
-    Private Sub TestResultQC_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
+    Private Sub TestResultsQC_Refresh(ByVal sender As Object, ByVal e As Object, ByVal edp As Object)
         ' The key is lowercased, so the case labels must stay lowercase to match.
         Select Case (e.Cell.Column.Key.ToLower())
             Case "analysis_location"
