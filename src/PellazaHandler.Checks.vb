@@ -5,10 +5,6 @@ Imports System.Collections.Specialized
 Partial Public Class PellazaHandler
     Inherits EddCustomHandler
 
-#Region "Variables"
-
-    'Specify flag for disable looking up chemical names based on cas_rn and vice versa
-#End Region
 #Region "Monitoring Report"
 
 #Region "Monitoring_Report_v1"

@@ -55,6 +55,7 @@ Partial Public Class PellazaHandler
     Dim rt_location_param_type As DataTable
     Dim dt_ERR41 As DataTable = New DataTable
 
+    'Specify flag for disable looking up chemical names based on cas_rn and vice versa
     Private PerformLookup As Boolean = True
     Private RowError As EddError = New EddError(String.Empty, Me)
     Private _skipUpdate As Boolean = False
